@@ -35,7 +35,7 @@ class WordConvert
                 Console.WriteLine($"The file {inputPath} does not exist");
             }
 
-            wordApplication = (Word.Application)System.Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(new Guid("000209FF-0000-0000-C000-000000000046")));
+            wordApplication = new Word.Application();
             // Macros are disabled for the opened file so document code cannot run during
             // conversion.
             wordApplication.AutomationSecurity = MsoAutomationSecurity.msoAutomationSecurityForceDisable;

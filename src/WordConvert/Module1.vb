@@ -134,7 +134,7 @@ Module Module1
                 ' Zero closes the window without saving, leaving the source file unchanged.
                 doc.ActiveWindow.Close(0)
             Catch ex As Exception
-                info = CONVERT_INFO.WORDSAVE_AS_ERROR
+                info = CONVERT_INFO.GETWORDCOUNT_ERROR
             End Try
         End If
         WriteIniReturn(info)
