@@ -14,25 +14,19 @@ namespace SharedUtils
             Console.WriteLine("ERROR: " + json);
         }
 
-        public static void CleanupWordDocument(Word.Document document, string name)
-        {
-            try
-            {
-                document.Close(SaveChanges: false);
-                if (Marshal.IsComObject(document)) Marshal.ReleaseComObject(document);
-            }
-            catch (Exception ex)
-            {
-                Console.Error.WriteLine($"{name}: {ex.Message}");
-            }
-        }
+        public static void CleanupWordDocument(Word.Document document, string name) =>
+            Cleanup(document, () => document.Close(SaveChanges: false), name);
 
-        public static void CleanupWordApplicationByApp(Word.Application application, string name)
+        public static void CleanupWordApplicationByApp(Word.Application application, string name) =>
+            Cleanup(application, () => application.Quit(SaveChanges: false), name);
+
+        // Closes without saving and releases the COM object; a failure is written, not thrown out of the caller's finally.
+        static void Cleanup(object wordObject, Action close, string name)
         {
             try
             {
-                application.Quit(SaveChanges: false);
-                if (Marshal.IsComObject(application)) Marshal.ReleaseComObject(application);
+                close();
+                if (Marshal.IsComObject(wordObject)) Marshal.ReleaseComObject(wordObject);
             }
             catch (Exception ex)
             {
