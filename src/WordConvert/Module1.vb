@@ -96,7 +96,7 @@ Module Module1
         ' Fields are split on every comma, so no path or other argument may contain a comma.
         cmdArray = Split(cmdStr, ",")
         '以，分隔命令行
-        If cmdArray.Length <= 1 Then
+        If cmdArray.Length <= 2 Then
             '命令行参数个数错误
             WriteIniReturn(CONVERT_INFO.COMMAND_ERROR)
             Return
@@ -135,6 +135,11 @@ Module Module1
                 doc.ActiveWindow.Close(0)
             Catch ex As Exception
                 info = CONVERT_INFO.GETWORDCOUNT_ERROR
+                ' Closed without saving, so Word does not keep the document open.
+                Try
+                    doc.Close(0)
+                Catch
+                End Try
             End Try
         End If
         WriteIniReturn(info)
@@ -175,6 +180,10 @@ Module Module1
                 doc.ActiveWindow.Close(0)
             Catch
                 info = CONVERT_INFO.WORDSAVE_AS_ERROR
+                Try
+                    doc.Close(0)
+                Catch
+                End Try
             End Try
         End If
         WriteIniReturn(info)
@@ -196,6 +205,10 @@ Module Module1
                 doc.ActiveWindow.Close(0)
             Catch
                 info = CONVERT_INFO.WORD2PDF_ERROR
+                Try
+                    doc.Close(0)
+                Catch
+                End Try
             End Try
         End If
         WriteIniReturn(info)

@@ -10,7 +10,11 @@ Public Class AppTests
 
     Private Shared Function Output(program As String, arguments As String, Optional temp As String = Nothing) As String
         Dim start As New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Folder}
-        If temp IsNot Nothing Then start.EnvironmentVariables("Temp") = temp
+        If temp IsNot Nothing Then
+            start.EnvironmentVariables("Temp") = temp
+            ' The Word stand-in keeps each open document in a folder under TMPDIR until it is closed.
+            start.EnvironmentVariables("TMPDIR") = temp
+        End If
         Using running = Process.Start(start)
             Dim text = running.StandardOutput.ReadToEnd()
             running.WaitForExit()
@@ -56,5 +60,10 @@ Public Class AppTests
         Dim broken = Path.Combine(Temp, "broken.docx")
         File.WriteAllBytes(broken, {&H50, &H4B, 3, 4})
         Assert.Equal("-5", Result("gskernel,doc_count," & broken))
+        ' A destination folder that does not exist fails the save and the export.
+        Assert.Equal("-3", Result("gskernel,save_as,three-pages.docx," & Path.Combine(Temp, "none", "copy.docx")))
+        Assert.Equal("-4", Result("gskernel,word_convert,0,three-pages.docx," & Path.Combine(Temp, "none", "range.pdf") & ",1,2"))
+        ' Each failure still closed its document.
+        Assert.Empty(Directory.GetDirectories(Temp, "word-*"))
     End Sub
 End Class
