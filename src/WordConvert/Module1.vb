@@ -112,7 +112,7 @@ Module Module1
             ' Expects gskernel,word_convert,type,src,dst,first,last, with type, first and last
             ' parsable as integers. An unrecognised command writes no result.
             Case "word_convert" : Convert(CInt(cmdArray(2)), cmdArray(3), cmdArray(4), CInt(cmdArray(5)), CInt(cmdArray(6)))
-            Case "save_as" : WrodSaveAs(cmdArray(2), cmdArray(3))
+            Case "save_as" : WordSaveAs(cmdArray(2), cmdArray(3))
         End Select
     End Sub
 
@@ -158,13 +158,13 @@ Module Module1
     Sub Convert(type As Integer, src_path As String, dst_path As String, first As Integer, last As Integer)
         Select Case type
             ' Only type 0 does any work; types 1 and 2 write no result.
-            Case 0 : Wrod2PDF(src_path, dst_path, first, last)
+            Case 0 : Word2PDF(src_path, dst_path, first, last)
             Case 1
             Case 2
         End Select
     End Sub
 
-    Sub WrodSaveAs(src_path As String, dst_path As String)
+    Sub WordSaveAs(src_path As String, dst_path As String)
         Dim info As CONVERT_INFO = CONVERT_INFO.SUCCESS
         Dim doc As Object = vbNull
         Try
@@ -189,7 +189,7 @@ Module Module1
         WriteIniReturn(info)
     End Sub
 
-    Sub Wrod2PDF(doc_path As String, pdf_path As String, first As Integer, last As Integer)
+    Sub Word2PDF(doc_path As String, pdf_path As String, first As Integer, last As Integer)
         Dim info As CONVERT_INFO = CONVERT_INFO.SUCCESS
         Dim doc As Object = vbNull
         Try
