@@ -78,7 +78,7 @@ class WordConvert
                 );
             }
 
-            // original converstion method.
+            // original conversion method.
             else
             {
                 wordDocument.SaveAs2(outputPath, Word.WdExportFormat.wdExportFormatPDF);
@@ -93,7 +93,7 @@ class WordConvert
         {
             CSharpUtils.WriteSerializedError(ex);
         }
-                finally
+        finally
         {
             if (wordDocument != null)
             {
